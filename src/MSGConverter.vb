@@ -159,8 +159,8 @@ Public Class MSGConverter
         ' Line breaks in the HTML source are layout only, so they are flattened to spaces before
         ' any tag is turned into a newline. Reversing this order would erase the newlines the tag
         ' rules add.
-        BodyStr = BodyStr.Replace(ControlChars.Cr, ControlChars.Space)
-        BodyStr = BodyStr.Replace(ControlChars.Lf, ControlChars.Space)
+        BodyStr = BodyStr.Replace(ControlChars.Cr, " "c)
+        BodyStr = BodyStr.Replace(ControlChars.Lf, " "c)
         ' A single Replace pass only halves a run of spaces, so it loops until none remain. For
         ' example, 4 spaces become 2, then 1.
         While (BodyStr.Contains("  "))
