@@ -20,95 +20,103 @@ Public Class MSGConverter
         Debug("Creating MSG file " & strMSGFilename)
         Dim hFile As UInteger = MSGWriterInterop.CreateMSGWriter(strMSGFilename)
 
-        ' A missing "from" node makes FormatAddressString throw.
-        Dim addressFrom As XmlElement = MessageDocument.SelectSingleNode("/*/msg/head/address/from")
-        Dim addressStr As String = FormatAddressString(addressFrom)
-        Dim nErr As Integer = MSGWriterInterop.put_From(hFile, addressStr)
-        If (nErr <> 0) Then
-            Throw New Exception($"Error {nErr} writing sender string '{addressStr}' to MSG file")
-        Else
-            addressStr = GetAddressChildNode(addressFrom, "email")
-            nErr = MSGWriterInterop.put_FromEmail(hFile, addressStr)
+        Dim nErr As Integer
+        Try
+            ' A missing "from" node makes FormatAddressString throw.
+            Dim addressFrom As XmlElement = MessageDocument.SelectSingleNode("/*/msg/head/address/from")
+            Dim addressStr As String = FormatAddressString(addressFrom)
+            nErr = MSGWriterInterop.put_From(hFile, addressStr)
             If (nErr <> 0) Then
-                Throw New Exception($"Error {nErr} writing sender email address '{addressStr}' to MSG file")
+                Throw New Exception($"Error {nErr} writing sender string '{addressStr}' to MSG file")
+            Else
+                addressStr = GetAddressChildNode(addressFrom, "email")
+                nErr = MSGWriterInterop.put_FromEmail(hFile, addressStr)
+                If (nErr <> 0) Then
+                    Throw New Exception($"Error {nErr} writing sender email address '{addressStr}' to MSG file")
+                End If
             End If
-        End If
 
-        Dim recipstr As String = String.Empty ' This variable will get reused for each recipient line
-        Dim recipients As New List(Of String) ' Each group of recipients can have many entries
-        For Each recip As XmlElement In MessageDocument.SelectNodes("/*/msg/head/address/to")
-            recipients.Add(FormatAddressString(recip))
-        Next
-        If (recipients.Count > 0) Then
-            recipstr = String.Join(";", recipients.ToArray)
-            nErr = MSGWriterInterop.put_To(hFile, recipstr)
+            Dim recipstr As String = String.Empty ' This variable will get reused for each recipient line
+            Dim recipients As New List(Of String) ' Each group of recipients can have many entries
+            For Each recip As XmlElement In MessageDocument.SelectNodes("/*/msg/head/address/to")
+                recipients.Add(FormatAddressString(recip))
+            Next
+            If (recipients.Count > 0) Then
+                recipstr = String.Join(";", recipients.ToArray)
+                nErr = MSGWriterInterop.put_To(hFile, recipstr)
+                If (nErr <> 0) Then
+                    Throw New Exception($"Error {nErr} writing recipient string '{recipstr}' to MSG file")
+                End If
+            End If
+
+            ' A fresh list per group keeps To entries out of the CC and BCC lines.
+            recipients = New List(Of String)
+            For Each recip As XmlElement In MessageDocument.SelectNodes("/*/msg/head/address/cc")
+                recipients.Add(FormatAddressString(recip))
+            Next
+            If (recipients.Count > 0) Then
+                recipstr = String.Join(";", recipients.ToArray)
+                nErr = MSGWriterInterop.put_CC(hFile, recipstr)
+                If (nErr <> 0) Then
+                    Throw New Exception($"Error {nErr} writing recipient string '{recipstr}' to MSG file")
+                End If
+            End If
+
+            recipients = New List(Of String)
+            For Each recip As XmlElement In MessageDocument.SelectNodes("/*/msg/head/address/bcc")
+                recipients.Add(FormatAddressString(recip))
+            Next
+            If (recipients.Count > 0) Then
+                recipstr = String.Join(";", recipients.ToArray)
+                nErr = MSGWriterInterop.put_BCC(hFile, recipstr)
+                If (nErr <> 0) Then
+                    Throw New Exception($"Error {nErr} writing recipient string '{recipstr}' to MSG file")
+                End If
+            End If
+
+            ' A timestamp with no offset is parsed as machine-local time before conversion. A missing
+            ' timestamp node throws here.
+            Dim SendStamp As Date = DateTime.Parse(MessageDocument.SelectSingleNode("/*/msg/head/timestamp").InnerText).ToUniversalTime
+            ' Send UTC time to the MSG file because otherwise it decides to calculate everything in local time according to how the computer is currently configured
+            nErr = MSGWriterInterop.put_DeliveryDateUTC(hFile, SendStamp.Month, SendStamp.Day, SendStamp.Year, SendStamp.Hour, SendStamp.Minute, SendStamp.Second)
             If (nErr <> 0) Then
-                Throw New Exception($"Error {nErr} writing recipient string '{recipstr}' to MSG file")
+                Throw New Exception($"Error {nErr} writing send stamp '{SendStamp.ToString}' to MSG file")
             End If
-        End If
 
-        ' A fresh list per group keeps To entries out of the CC and BCC lines.
-        recipients = New List(Of String)
-        For Each recip As XmlElement In MessageDocument.SelectNodes("/*/msg/head/address/cc")
-            recipients.Add(FormatAddressString(recip))
-        Next
-        If (recipients.Count > 0) Then
-            recipstr = String.Join(";", recipients.ToArray)
-            nErr = MSGWriterInterop.put_CC(hFile, recipstr)
+            addressStr = MessageDocument.SelectSingleNode("/*/msg/head/subject").InnerText
+            nErr = MSGWriterInterop.put_Subject(hFile, addressStr)
             If (nErr <> 0) Then
-                Throw New Exception($"Error {nErr} writing recipient string '{recipstr}' to MSG file")
+                Throw New Exception($"Error {nErr} writing subject '{addressStr}' to MSG file")
             End If
-        End If
 
-        recipients = New List(Of String)
-        For Each recip As XmlElement In MessageDocument.SelectNodes("/*/msg/head/address/bcc")
-            recipients.Add(FormatAddressString(recip))
-        Next
-        If (recipients.Count > 0) Then
-            recipstr = String.Join(";", recipients.ToArray)
-            nErr = MSGWriterInterop.put_BCC(hFile, recipstr)
+            nErr = MSGWriterInterop.put_MessageBody(hFile, FormatBody(DerefTags(MessageDocument.SelectSingleNode("/*/msg/body").InnerText)))
             If (nErr <> 0) Then
-                Throw New Exception($"Error {nErr} writing recipient string '{recipstr}' to MSG file")
+                Throw New Exception($"Error {nErr} writing body to MSG file")
             End If
-        End If
 
-        ' A timestamp with no offset is parsed as machine-local time before conversion. A missing
-        ' timestamp node throws here.
-        Dim SendStamp As Date = DateTime.Parse(MessageDocument.SelectSingleNode("/*/msg/head/timestamp").InnerText).ToUniversalTime
-        ' Send UTC time to the MSG file because otherwise it decides to calculate everything in local time according to how the computer is currently configured
-        nErr = MSGWriterInterop.put_DeliveryDateUTC(hFile, SendStamp.Month, SendStamp.Day, SendStamp.Year, SendStamp.Hour, SendStamp.Minute, SendStamp.Second)
-        If (nErr <> 0) Then
-            Throw New Exception($"Error {nErr} writing send stamp '{SendStamp.ToString}' to MSG file")
-        End If
-
-        addressStr = MessageDocument.SelectSingleNode("/*/msg/head/subject").InnerText
-        nErr = MSGWriterInterop.put_Subject(hFile, addressStr)
-        If (nErr <> 0) Then
-            Throw New Exception($"Error {nErr} writing subject '{addressStr}' to MSG file")
-        End If
-
-        nErr = MSGWriterInterop.put_MessageBody(hFile, FormatBody(DerefTags(MessageDocument.SelectSingleNode("/*/msg/body").InnerText)))
-        If (nErr <> 0) Then
-            Throw New Exception($"Error {nErr} writing body to MSG file")
-        End If
-
-        For Each attachment As AttachmentInfo In GetAttachments(MessageFile, MessageDocument)
-            Dim strFilename As String = attachment.FileInfo.FullName
-            ' Each attachment element must have an "originalfilename" child, or this throws.
-            Dim strOriginalFilename As String = attachment.XMLElement.SelectSingleNode("originalfilename").InnerText
-            nErr = MSGWriterInterop.put_AttachmentFileName(hFile, strFilename, strOriginalFilename)
+            For Each attachment As AttachmentInfo In GetAttachments(MessageFile, MessageDocument)
+                Dim strFilename As String = attachment.FileInfo.FullName
+                ' Each attachment element must have an "originalfilename" child, or this throws.
+                Dim strOriginalFilename As String = attachment.XMLElement.SelectSingleNode("originalfilename").InnerText
+                nErr = MSGWriterInterop.put_AttachmentFileName(hFile, strFilename, strOriginalFilename)
+                If (nErr <> 0) Then
+                    Throw New Exception($"Error {nErr} writing attachment {strFilename} ({strOriginalFilename}) to MSG file")
+                End If
+            Next
+            ' include original archive file in the MSG as well
+            Dim strFullPathAttachmentFilename As String = MessageFile.FullName
+            ' Every MSG gets the raw archive under this same fixed display name.
+            Dim strOrigFname As String = "MOVEitDMZ_Raw.xml"
+            nErr = MSGWriterInterop.put_AttachmentFileName(hFile, strFullPathAttachmentFilename, strOrigFname)
             If (nErr <> 0) Then
-                Throw New Exception($"Error {nErr} writing attachment {strFilename} ({strOriginalFilename}) to MSG file")
+                Throw New Exception($"Error {nErr} writing archive file {MessageFile.FullName} as attachment to MSG file")
             End If
-        Next
-        ' include original archive file in the MSG as well
-        Dim strFullPathAttachmentFilename As String = MessageFile.FullName
-        ' Every MSG gets the raw archive under this same fixed display name.
-        Dim strOrigFname As String = "MOVEitDMZ_Raw.xml"
-        nErr = MSGWriterInterop.put_AttachmentFileName(hFile, strFullPathAttachmentFilename, strOrigFname)
-        If (nErr <> 0) Then
-            Throw New Exception($"Error {nErr} writing archive file {MessageFile.FullName} as attachment to MSG file")
-        End If
+        Catch
+            ' Close the writer of a message that failed, and drop the partial MSG file it leaves
+            MSGWriterInterop.ProcessMSGWriter(hFile)
+            File.Delete(strMSGFilename)
+            Throw
+        End Try
 
         ' Close the MSG file
         nErr = MSGWriterInterop.ProcessMSGWriter(hFile)
